@@ -46,7 +46,8 @@ Public Class Connection_Control
     ''' not move these paths.
     ''' </summary>
     Private OutPutFileName As String = TempDir & "quavitor\DdeOutPut{0}.txt"
-    Private CloseConnectionFileName As String = TempDir & "quavitor\haltrans.txt"
+    ' Built with Path.Combine: File.Exists does not map a backslash path under Mono.
+    Private CloseConnectionFileName As String = Path.Combine(TempDir, "quavitor", "haltrans.txt")
     Private wf As StreamWriter = Nothing
     Private fs As FileStream
     Private sr As StreamReader

@@ -20,6 +20,10 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        ' Load may fire again when the handle is re-created (ShowInTaskbar); its work runs once.
+        Static Loaded As Boolean
+        If Loaded Then Exit Sub
+        Loaded = True
         ' The Exit item is the only user path that sets isExitWin.
         ContextMenu1.MenuItems.Add("E&xit", Sub(a, b) ExitWin())
         ShowTrayIcon()
