@@ -10,6 +10,14 @@ Public Class ProgramRun
     Public ReadOnly FeedFile As String = Path.Combine(Folder, "feed.txt")
     Public Process As Process
 
+    ' lbl_ConnStaus texts of the connection states.
+    Public Const Init As String = "מאתחל תקשורת"
+    Public Const Connecting As String = "יצירת חיבור חם"
+    Public Const RunSnapShot As String = "מריץ חיבור ראשוני"
+    Public Const Connected As String = "תקשורת מחוברת"
+    Public Const Closing As String = "ניתוק תקשורת"
+    Public Const Disconnected As String = "תקשורת מנותקת"
+
     Public Sub New()
         Directory.CreateDirectory(DataFolder)
     End Sub
@@ -28,13 +36,64 @@ Public Class ProgramRun
         File.WriteAllLines(FeedFile, lines)
     End Sub
 
+    ''' <summary>Starts the built program with these arguments.</summary>
     Public Sub Start(ByVal ParamArray args As String())
-        Dim info As New ProcessStartInfo("mono", """" & ProgramPath & """ " & String.Join(" ", args)) With {
-            .WorkingDirectory = Folder, .UseShellExecute = False}
+        Launch(ProgramPath, False, args)
+    End Sub
+
+    ''' <summary>Starts the program through Driver, which reports status and takes commands.</summary>
+    Public Sub StartDriven(ByVal ParamArray args As String())
+        Launch(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DdeDataApp.Tests.exe"), True, args)
+    End Sub
+
+    Private Sub Launch(ByVal exe As String, ByVal driven As Boolean, ByVal args As String())
+        Dim info As New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args)) With {
+            .WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardInput = driven,
+            .RedirectStandardOutput = driven}
+        If driven Then info.StandardOutputEncoding = Text.Encoding.UTF8
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         info.EnvironmentVariables("FEED_FILE") = FeedFile
-        Process = Process.Start(info)
+        Process = New Process With {.StartInfo = info}
+        AddHandler Process.OutputDataReceived, Sub(sender, e)
+                                                   If e.Data Is Nothing Then Return
+                                                   SyncLock Reports
+                                                       Reports.Add(e.Data)
+                                                   End SyncLock
+                                               End Sub
+        Process.Start()
+        If driven Then Process.BeginOutputReadLine()
     End Sub
+
+    ''' <summary>What Driver reported so far, a line each.</summary>
+    Public ReadOnly Reports As New List(Of String)
+
+    Public Function Reported(ByVal line As String) As Boolean
+        SyncLock Reports
+            Return Reports.Contains(line)
+        End SyncLock
+    End Function
+
+    Public Function WaitForReport(ByVal line As String, Optional ByVal seconds As Integer = 30) As Boolean
+        Return WaitUntil(Function() Reported(line), seconds)
+    End Function
+
+    ''' <summary>Sends a Driver command and returns the state line it answers with.</summary>
+    Public Function Command(ByVal name As String) As String
+        Dim before As Integer
+        SyncLock Reports
+            before = Reports.Count
+        End SyncLock
+        Process.StandardInput.WriteLine(name)
+        Process.StandardInput.Flush()
+        Dim answer As String = Nothing
+        WaitUntil(Function()
+                      SyncLock Reports
+                          answer = Reports.Skip(before).FirstOrDefault(Function(l) l.StartsWith("state "))
+                      End SyncLock
+                      Return answer IsNot Nothing
+                  End Function, 30)
+        Return answer
+    End Function
 
     Public Function ReadData(ByVal fileName As String) As String
         Dim fullName As String = Path.Combine(DataFolder, fileName)
