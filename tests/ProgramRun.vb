@@ -64,6 +64,17 @@ Public Class ProgramRun
         If driven Then Process.BeginOutputReadLine()
     End Sub
 
+    Public Terminal As Process
+
+    ''' <summary>Starts the terminal stand-in on this run's feed and waits until it listens.</summary>
+    Public Sub StartTerminal()
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TerminalServer.exe") & """") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        info.EnvironmentVariables("FEED_FILE") = FeedFile
+        Terminal = Process.Start(info)
+        Terminal.StandardOutput.ReadLine()
+    End Sub
+
     ''' <summary>What Driver reported so far, a line each.</summary>
     Public ReadOnly Reports As New List(Of String)
 
@@ -130,6 +141,7 @@ Public Class ProgramRun
     Public Sub Dispose() Implements IDisposable.Dispose
         If Process IsNot Nothing AndAlso Not Process.HasExited Then Process.Kill()
         Process?.WaitForExit()
+        If Terminal IsNot Nothing AndAlso Not Terminal.HasExited Then Terminal.Kill()
         Try
             Directory.Delete(Folder, True)
         Catch ex As IOException
