@@ -14,26 +14,6 @@ Public Class GtoRtdServer
     Private ReadOnly TopicNames As New Dictionary(Of Integer, String)
     Private ReadOnly TopicValues As New Dictionary(Of Integer, String)
 
-    Private Shared ReadOnly Property FeedFile As String
-        Get
-            Return Environment.GetEnvironmentVariable("FEED_FILE")
-        End Get
-    End Property
-
-    Private Shared Function ReadFeed() As Dictionary(Of String, String)
-        Dim feed As New Dictionary(Of String, String)
-        If FeedFile Is Nothing OrElse Not File.Exists(FeedFile) Then Return feed
-        Try
-            For Each line As String In File.ReadAllLines(FeedFile)
-                Dim separator As Integer = line.IndexOf("="c)
-                If separator > 0 Then feed(line.Substring(0, separator)) = line.Substring(separator + 1)
-            Next
-        Catch ex As IOException
-            ' The file is being rewritten; the next call reads it.
-        End Try
-        Return feed
-    End Function
-
     Private Shared Function ValueOf(ByVal feed As Dictionary(Of String, String), ByVal name As String) As String
         Return If(feed.ContainsKey(name), feed(name), "NA")
     End Function
@@ -45,12 +25,12 @@ Public Class GtoRtdServer
     End Function
 
     Public Function Heartbeat() As Integer Implements IRtdServer.Heartbeat
-        Return If(Started AndAlso FeedFile IsNot Nothing AndAlso File.Exists(FeedFile), 1, 0)
+        Return If(Started AndAlso File.Exists(FeedFile.Path), 1, 0)
     End Function
 
     Public Function ConnectData(ByVal TopicID As Integer, ByRef Strings As Object(), ByRef GetNewValues As Boolean) As Object Implements IRtdServer.ConnectData
         Dim name As String = String.Join("|", Strings)
-        Dim value As String = ValueOf(ReadFeed(), name)
+        Dim value As String = ValueOf(FeedFile.Read(), name)
         If TopicID <> 0 Then
             SyncLock TopicNames
                 TopicNames(TopicID) = name
@@ -63,7 +43,7 @@ Public Class GtoRtdServer
     ''' <summary>The remembered topics whose feed value changed since the last call: row 0 the
     ''' topic ID, row 1 the value.</summary>
     Public Function RefreshData(ByRef TopicCount As Integer) As Object(,) Implements IRtdServer.RefreshData
-        Dim feed As Dictionary(Of String, String) = ReadFeed()
+        Dim feed As Dictionary(Of String, String) = FeedFile.Read()
         Dim changed As New List(Of Integer)
         SyncLock TopicNames
             For Each topicId As Integer In TopicNames.Keys

@@ -12,10 +12,8 @@ Imports System.Threading
 
 Public Module TerminalServer
     Private Const Port As Integer = 7170
-    Private FeedFile As String
 
     Public Sub Main()
-        FeedFile = Environment.GetEnvironmentVariable("FEED_FILE")
         Dim listener As New TcpListener(IPAddress.Loopback, Port)
         listener.Start()
         Console.WriteLine("Listening on 127.0.0.1:" & Port)
@@ -25,21 +23,6 @@ Public Module TerminalServer
             session.Start()
         End While
     End Sub
-
-    ''' <summary>The feed as paperId to value; empty when the file is missing.</summary>
-    Private Function ReadFeed() As Dictionary(Of String, String)
-        Dim feed As New Dictionary(Of String, String)
-        If FeedFile Is Nothing OrElse Not File.Exists(FeedFile) Then Return feed
-        Try
-            For Each line As String In File.ReadAllLines(FeedFile)
-                Dim separator As Integer = line.IndexOf("="c)
-                If separator > 0 Then feed(line.Substring(0, separator)) = line.Substring(separator + 1)
-            Next
-        Catch ex As IOException
-            ' The file is being rewritten; the next look reads it.
-        End Try
-        Return feed
-    End Function
 
     Private Sub Serve(ByVal client As TcpClient)
         Dim stream As NetworkStream = client.GetStream()
@@ -56,7 +39,7 @@ Public Module TerminalServer
                 SyncLock sent
                     Select Case parts(0)
                         Case "S"
-                            Dim feed As Dictionary(Of String, String) = ReadFeed()
+                            Dim feed As Dictionary(Of String, String) = FeedFile.Read()
                             For Each paperId As String In parts(1).Split(","c)
                                 Dim value As String = If(feed.ContainsKey(paperId), feed(paperId), "NA")
                                 sent(paperId) = value
@@ -80,7 +63,7 @@ Public Module TerminalServer
         Try
             While True
                 Thread.Sleep(200)
-                Dim feed As Dictionary(Of String, String) = ReadFeed()
+                Dim feed As Dictionary(Of String, String) = FeedFile.Read()
                 SyncLock sent
                     For Each paperId As String In New List(Of String)(sent.Keys)
                         If feed.ContainsKey(paperId) AndAlso feed(paperId) <> sent(paperId) Then
