@@ -15,6 +15,7 @@ Public Class DdeFeedTests
             Threading.Thread.Sleep(2000)
             run.WriteFeed("00001111Last=102", "00001111Yield=1,234.5", "00001111=c", "00002222_X=b")
             Assert.True(run.WaitForOutput("9,1,00001111,102,1234.5,#", 10))
+            Assert.True(run.StopWithFile())
         End Using
     End Sub
 

@@ -2,7 +2,8 @@
  * Stand-in for the DDEML functions of user32.dll that DDE_Control calls. It plays the
  * provider's DDE server: items and values come from the feed file named by FEED_FILE, one
  * "name=value" line each. Advise links are checked against the feed on a thread of its own,
- * which sends changed values to the instance's callback as XTYP_ADVDATA.
+ * which sends changed values to the instance's callback as XTYP_ADVDATA. The thread runs while
+ * a DDEML instance exists, so that the program can end after the last DdeUninitialize.
  */
 #include <pthread.h>
 #include <stdint.h>
@@ -232,11 +233,21 @@ static Pending *take_deliverable(void)
     return NULL;
 }
 
+static int any_instance(void)
+{
+    for (int i = 0; i < MAX_SLOTS; i++) {
+        if (instances[i].used) {
+            return 1;
+        }
+    }
+    return 0;
+}
+
 static void *watch_feed(void *unused)
 {
     (void)unused;
     pthread_mutex_lock(&lock);
-    for (;;) {
+    while (any_instance()) {
         struct timespec until;
         clock_gettime(CLOCK_REALTIME, &until);
         until.tv_nsec += 200 * 1000000L;
@@ -264,6 +275,8 @@ static void *watch_feed(void *unused)
             free(p);
         }
     }
+    watcherStarted = 0;
+    pthread_mutex_unlock(&lock);
     return NULL;
 }
 
@@ -305,6 +318,7 @@ int DdeUninitialize(int idInst)
         }
         memset(inst, 0, sizeof(Instance));
     }
+    pthread_cond_signal(&wake);
     pthread_mutex_unlock(&lock);
     return inst != NULL;
 }
