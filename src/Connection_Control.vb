@@ -180,6 +180,9 @@ Public Class Connection_Control
             RaiseEvent ConnectionStatusChanged(ConnectStatus.RunSnapShot)
             Return True
         Catch ex As Exception
+            RaiseEvent ConnectionStatusChanged(ConnectStatus.errConn)
+            Me.write2File("-99,Cannaot StartTerminalConnection", True)
+            Log_Control.Write2Log("Connection_Control StartTerminalConnection ERR :  " & ex.Message & " Place : " & ex.StackTrace, True, True)
             Return False
         End Try
     End Function
@@ -198,6 +201,9 @@ Public Class Connection_Control
                 Return False
             End If
         Catch ex As Exception
+            RaiseEvent ConnectionStatusChanged(ConnectStatus.errConn)
+            Me.write2File("-99,Cannaot StartTradeOneConnection", True)
+            Log_Control.Write2Log("Connection_Control StartTradeOneConnection ERR :  " & ex.Message & " Place : " & ex.StackTrace, True, True)
             Return False
         End Try
         Return True
@@ -224,12 +230,15 @@ Public Class Connection_Control
                 Application.DoEvents()
             Next
             RaiseEvent ConnectionStatusChanged(ConnectStatus.closeing)
-            ' RunSnapShot passes False when a snapshot fails, which leaves Hot_DDE undisposed.
+            ' RunSnapShot passes False when a snapshot fails; the advises are then left, but the
+            ' hot channel is still disposed.
             If CloseAdvises Then
                 Me.Hot_DDE.DDE_StopAllAdvises()
-                Me.Hot_DDE.Dispose()
             End If
+            Me.Hot_DDE.Dispose()
 
+        ElseIf Me.wf IsNot Nothing Then
+            Me.wf.Close()
         End If
         If Me.Cold_DDE IsNot Nothing Then
             Me.Cold_DDE.Dispose()
@@ -607,11 +616,10 @@ Public Class Connection_Control
             Me.wf.Close()
             Me.wf.Dispose()
         End If
-        ' Segment 0 is taken as the folder and segment 1, with {0} turned into *, as the pattern,
-        ' for example "quavitor" and "DdeOutPut*.txt". This matches only a path of exactly two
-        ' segments.
+        ' The last segment, with {0} turned into *, is the pattern and the segments before it the
+        ' folder, for example "quavitor" and "DdeOutPut*.txt".
         Dim ClearFiles() As String = Me.OutPutFileName.Split("\"c)
-        For Each File As String In Directory.GetFiles(ClearFiles(0), ClearFiles(1).Replace("{0}", "*"))
+        For Each File As String In Directory.GetFiles(String.Join("\", ClearFiles, 0, ClearFiles.Length - 1), ClearFiles(ClearFiles.Length - 1).Replace("{0}", "*"))
             System.IO.File.Delete(File)
         Next
     End Sub

@@ -6,10 +6,10 @@ Public Class Form1
     Dim isExitWin As Boolean = False
     ''' <summary>
     ''' The close button only minimizes to the tray. The form really closes only after isExitWin is
-    ''' set, which the tray Exit item and the timer do.
+    ''' set, which the tray Exit item and the timer do, or when Windows shuts down or logs off.
     ''' </summary>
     Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-        If isExitWin Then
+        If isExitWin OrElse e.CloseReason = CloseReason.WindowsShutDown Then
             CloseConnection()
             e.Cancel = False
         Else

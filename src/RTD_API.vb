@@ -128,6 +128,7 @@ Public Class RTD_API
                     ' are sent as the two topic strings, e.g. "A_B" gives {"A", "B"}.
                     Dim parts As String() = PaperId.Split("_"c)
 #End Region
+                    result = Nothing
                     If parts.Length = 2 Then
                         Dim data = New Object() {parts(0), parts(1)}
 #Region "Advc"
@@ -139,7 +140,7 @@ Public Class RTD_API
                         fxCounter += 1
 #End Region
                     End If
-                    RaiseEvent Advise(PaperId, result.ToString)
+                    If result IsNot Nothing Then RaiseEvent Advise(PaperId, result.ToString)
 #Region "TestConnection"
                     TestConncetionCounter = TestConncetionCounter + 1
                     rtdServer.DisconnectData(0)
@@ -276,7 +277,7 @@ Public Class RTD_API
 
                                     End If
                                 Else
-                                    Thread.CurrentThread.Start()
+                                    Continue For
                                 End If
                             End If
 
@@ -311,6 +312,7 @@ Public Class RTD_API
     End Function
 
     Public Sub Disconnect()
+        iTimer.Stop()
         rtdServer.ServerTerminate()
     End Sub
 

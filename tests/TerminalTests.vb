@@ -25,15 +25,32 @@ Public Class TerminalTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData(False, "1,-99,Cannaot Init1,#", "Terminal Not Init")>
+    <InlineData(True, "1,-99,Cannaot StartTerminalConnection,#", "StartTerminalConnection ERR")>
+    Public Sub TerminalApiThatCannotStartEndsInError(ByVal withTerminal As Boolean, ByVal expected As String, ByVal logged As String)
+        Using run As New ProgramRun()
+            run.WriteData("BondList.csv", "00001111")
+            ' With the terminal there, the missing field list stops the start.
+            If withTerminal Then run.StartTerminal() Else run.WriteData("DdeFields.csv", "S|00001111")
+            run.StartDriven("TerminalApi")
+            Assert.True(run.WaitForReport("status " & ProgramRun.Disconnected))
+            Assert.Equal({expected}, run.OutputLines())
+            Assert.Contains(logged, run.ReadData("Log.Txt"))
+        End Using
+    End Sub
+
     <Fact>
-    Public Sub TerminalApiWithoutTerminalEndsInInitError()
+    Public Sub StopWritesOutTheLinesNotYetFlushed()
         Using run As New ProgramRun()
             run.WriteData("BondList.csv", "00001111")
             run.WriteData("DdeFields.csv", "S|00001111")
+            run.WriteFeed("00001111=v1")
+            run.StartTerminal()
             run.StartDriven("TerminalApi")
-            Assert.True(run.WaitForReport("status " & ProgramRun.Disconnected))
-            Assert.Equal({"1,-99,Cannaot Init1,#"}, run.OutputLines())
-            Assert.Contains("Terminal Not Init", run.ReadData("Log.Txt"))
+            Assert.True(run.WaitForReport("status " & ProgramRun.RunSnapShot))
+            Assert.Contains("start=True", run.Command("stop"))
+            Assert.Equal({"1,1,00001111,v1,#"}, run.OutputLines())
         End Using
     End Sub
 End Class

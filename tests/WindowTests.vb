@@ -84,4 +84,13 @@ Public Class WindowTests
             Assert.Equal("18,-99,Bad Too Much Start Advise,#", run.OutputLines()(17))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub SessionEndLetsTheFormClose()
+        Using form As New DdeDataApp.Form1()
+            Dim closing As New Windows.Forms.FormClosingEventArgs(Windows.Forms.CloseReason.WindowsShutDown, False)
+            GetType(Windows.Forms.Form).GetMethod("OnFormClosing", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, {closing})
+            Assert.False(closing.Cancel)
+        End Using
+    End Sub
 End Class
