@@ -36,7 +36,7 @@ Friend Class DDE_Control
     Private Const XTYP_ADVREQ As Long = (&H2020 Or XCLASS_DATA Or XTYPF_NOBLOCK)
     Private Const XTYP_ADVSTART As Long = (&H1030 Or XCLASS_BOOL)
     Private Const XTYP_ADVSTOP As Long = (&H8040 Or XCLASS_NOTIFICATION)
-    Private Const XTYPF_NODATA As Long = &H8004
+    Private Const XTYPF_NODATA As Long = &H4
     Private Const XTYP_CONNECT As Long = (&H1060 Or XCLASS_BOOL Or XTYPF_NOBLOCK)
     Private Const XTYP_CONNECT_CONFIRM As Long = (&H8070 Or XCLASS_NOTIFICATION Or XTYPF_NOBLOCK)
     Private Const XTYP_DISCONNECT As Long = (&H80C0 Or XCLASS_NOTIFICATION Or XTYPF_NOBLOCK)
@@ -295,14 +295,16 @@ Friend Class DDE_Control
         End If
     End Sub
     ''' <summary>
-    ''' Only a connected instance is torn down, and the instance is uninitialized only if the
-    ''' disconnect succeeded.
+    ''' A connected instance is uninitialized only if the disconnect succeeded; one that never
+    ''' connected is uninitialized at once.
     ''' </summary>
     Public Sub Dispose()
         If IsConnected Then
             If DDE_Disconnect() Then
                 DDE_Uninit()
             End If
+        Else
+            DDE_Uninit()
         End If
     End Sub
 
@@ -613,7 +615,7 @@ Friend Class DDE_Control
             ' returns False.
             If (CInt(g_hDDEConv) <> 0) Then
                 If OnlyRead Then
-                    hReturn = DdeClientTransaction(CType(XTYP_POKE, IntPtr), 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, TimeOutAdvice, lRes)
+                    hReturn = DdeClientTransaction(IntPtr.Zero, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART Or XTYPF_NODATA, TimeOutAdvice, lRes)
                 Else
                     hReturn = DdeClientTransaction(IntPtr.Zero, 0, g_hDDEConv, hItem, CF_TEXT, XTYP_ADVSTART, TimeOutAdvice, lRes)
                 End If
@@ -668,6 +670,7 @@ Friend Class DDE_Control
                     LastMsg = "DDE_StopAdvise() advise stop success." & vbNewLine
                 Else
                     LastMsg = "DDE_StopAdvise() advise stop failure." & vbNewLine
+                    DdeFreeStringHandle(g_lInstID, hItem)
                     Throw New Exception(ReturnLastError)
                 End If
             End If
@@ -789,10 +792,8 @@ Friend Class DDE_Control
                                 ' empty array.
                                 ReDim pdata(DdeGetData(hData, Nothing, 0, 0) - 1)
                                 DdeGetData(hData, pdata, pdata.Length, 0)
-                                ' Values are decoded as ASCII here, while DDE_Request uses code
-                                ' page 1255. Bytes above 127 come out as '?' in Advise but not in
-                                ' DDE_Request.
-                                bTopicBuffer = System.Text.Encoding.ASCII.GetString(pdata)
+                                ' Values are decoded with code page 1255, as in DDE_Request.
+                                bTopicBuffer = System.Text.Encoding.GetEncoding(1255).GetString(pdata)
                                 pdata = Nothing
                                 ' Drops an update only when both item and value match the last
                                 ' raised one. Example: A=1, A=1, B=2, A=1 raises A=1, B=2, A=1,
@@ -809,6 +810,7 @@ Friend Class DDE_Control
                             End Try
                         End SyncLock
                     End If
+                    Return New IntPtr(DDE_FACK)
                 Case XTYP_ADVSTOP
                     Application.DoEvents()
 

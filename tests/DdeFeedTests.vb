@@ -13,9 +13,12 @@ Public Class DdeFeedTests
             Assert.Equal({"1,1,00001111,101.5,1234.5,#", "2,1,00002222,99,3.1,#", "3,-1,00009999,#", "4,2,C1,77,#", "5,5,E1,12,#",
                           "6,3,USD,3.65,#", "7,4,DF1,3.7,#", "8,99,Finish SnapShot,#"}, run.OutputLines())
             Threading.Thread.Sleep(2000)
-            run.WriteFeed("00001111Last=102", "00001111Yield=1,234.5", "00001111=c", "00002222_X=b")
+            ' The provider's text is in code page 1255.
+            File.WriteAllLines(run.FeedFile, {"00001111Last=102", "00001111Yield=1,234.5", "00001111=c", "00002222_X=b", "C1=מושעה"},
+                               Text.Encoding.GetEncoding(1255))
             Assert.True(run.WaitForOutput("9,1,00001111,102,1234.5,#", 10))
             Assert.True(run.StopWithFile())
+            Assert.Equal("10,2,C1,מושעה,#", run.OutputLines()(9))
         End Using
     End Sub
 

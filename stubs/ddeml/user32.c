@@ -2,8 +2,9 @@
  * Stand-in for the DDEML functions of user32.dll that DDE_Control calls. It plays the
  * provider's DDE server: items and values come from the feed file named by FEED_FILE, one
  * "name=value" line each. Advise links are checked against the feed on a thread of its own,
- * which sends changed values to the instance's callback as XTYP_ADVDATA. The thread runs while
- * a DDEML instance exists, so that the program can end after the last DdeUninitialize.
+ * which sends changed values to the instance's callback as XTYP_ADVDATA (with no data for a warm
+ * link, one started with XTYPF_NODATA). The thread runs while a DDEML instance exists, so that
+ * the program can end after the last DdeUninitialize.
  */
 #include <pthread.h>
 #include <stdint.h>
@@ -21,6 +22,7 @@ typedef intptr_t (*DdeCallback)(int uType, int uFmt, intptr_t hConv, intptr_t hs
 #define XTYP_ADVSTART 0x1030
 #define XTYP_ADVSTOP 0x8040
 #define XTYP_REQUEST 0x20B0
+#define XTYPF_NODATA 0x0004
 #define EC_ENABLEALL 0
 #define EC_DISABLE 0x8
 #define DMLERR_INVALIDPARAMETER 0x4006
@@ -33,7 +35,7 @@ typedef struct { unsigned char *bytes; int size; int used; } DataSlot;
 typedef struct { int used; DdeCallback callback; int lastError; } Instance;
 typedef struct { int used; int inst; intptr_t topic; int enabled; } Conversation;
 /* An advise link, or an update waiting to be sent: the item and its value on a conversation. */
-typedef struct Link { int conv; char *item; char *value; struct Link *next; } Link;
+typedef struct Link { int conv; char *item; char *value; int warm; struct Link *next; } Link;
 typedef Link Pending;
 typedef struct { char *name; char *value; } FeedEntry;
 
@@ -209,6 +211,7 @@ static void queue_changes(void)
             l->value = strdup(now);
             Pending *p = calloc(1, sizeof(Pending));
             p->conv = l->conv;
+            p->warm = l->warm;
             p->item = strdup(l->item);
             p->value = strdup(now);
             Pending **tail = &pending;
@@ -263,13 +266,15 @@ static void *watch_feed(void *unused)
             DdeCallback callback = instances[c->inst - 1].callback;
             intptr_t topic = c->topic;
             intptr_t item = add_string(p->item);
-            intptr_t data = add_data(p->value);
+            intptr_t data = p->warm ? 0 : add_data(p->value);
             pthread_mutex_unlock(&lock);
             callback(XTYP_ADVDATA, CF_TEXT, p->conv, topic, item, data, 0, 0);
             pthread_mutex_lock(&lock);
             release_string(item);
-            free(data_of(data)->bytes);
-            data_of(data)->used = 0;
+            if (data) {
+                free(data_of(data)->bytes);
+                data_of(data)->used = 0;
+            }
             free(p->item);
             free(p->value);
             free(p);
@@ -409,17 +414,19 @@ intptr_t DdeClientTransaction(void *pData, int cbData, intptr_t hConv, intptr_t 
     if (c && item && wFmt == CF_TEXT) {
         const char *value = feed_value(item);
         Link **link = find_link((int)hConv, item);
-        if (wType == XTYP_REQUEST && value) {
+        int type = wType & ~XTYPF_NODATA;
+        if (type == XTYP_REQUEST && value) {
             result = add_data(value);
-        } else if (wType == XTYP_ADVSTART && value) {
+        } else if (type == XTYP_ADVSTART && value) {
             if (!*link) {
                 *link = calloc(1, sizeof(Link));
                 (*link)->conv = (int)hConv;
                 (*link)->item = strdup(item);
                 (*link)->value = strdup(value);
             }
+            (*link)->warm = (wType & XTYPF_NODATA) != 0;
             result = 1;
-        } else if (wType == XTYP_ADVSTOP && *link) {
+        } else if (type == XTYP_ADVSTOP && *link) {
             Link *gone = *link;
             *link = gone->next;
             free(gone->item);
