@@ -374,11 +374,11 @@ Friend Class Tlc_terminal
     Private Sub MessageRecievedFromServerCallback(ByVal name As String, ByVal message As String)
         Try
             Dim PaperId As Integer
-            Dim Value As String() = message.Split(CChar("|"))
+            Dim Value As String() = message.Split("|"c)
 
-            If Value(1) <> "NA" Then
-                If Integer.TryParse(Value(0), PaperId) Then
-                    RaiseEvent Advise(PaperId, Value(1))
+            If Value(Commands.DataPos) <> "NA" Then
+                If Integer.TryParse(Value(Commands.PaperIdPos), PaperId) Then
+                    RaiseEvent Advise(PaperId, Value(Commands.DataPos))
                     If Number_Line = AddBookConnect_Num Then
                         SnapShotEnd()
                     End If
@@ -437,10 +437,10 @@ Friend Class Tlc_terminal
     ''' Sends each entry as a raw command, one per second, up to the "--Books--" marker. Other lines
     ''' starting with "--" are not sent.
     ''' </summary>
-    Friend Sub ConnectList2Terminal(ByVal BondsDic As Dictionary(Of String, Connection_Control.ConnectDataType), ByVal FeildsDic As List(Of String))
+    Friend Sub ConnectList2Terminal(ByVal BondsDic As Dictionary(Of String, Connection_Control.ConnectDataType), ByVal FieldsList As List(Of String))
 
         Try
-            For Each str1 As String In FeildsDic
+            For Each str1 As String In FieldsList
                 If Not str1.StartsWith("--") Then
                     BizTerminalCon.Send(str1)
                     Threading.Thread.Sleep(1000)
@@ -496,12 +496,12 @@ Friend Class Tlc_terminal
     ''' Sends every entry after the "--Books--" marker with no pause between them, then waits one
     ''' second. The marker itself is not sent. Returns True even when a send fails.
     ''' </summary>
-    Public Function AddBookBluks(ByVal BondsListDic As List(Of String)) As Boolean
+    Public Function AddBookBluks(ByVal FieldsList As List(Of String)) As Boolean
         Dim BookStart As Boolean
 
         Try
             BookStart = False
-            For Each str As String In BondsListDic
+            For Each str As String In FieldsList
                 If str = "--Books--" Then
                     BookStart = True
                 Else
@@ -524,8 +524,7 @@ Friend Class Tlc_terminal
 
     Public Function StopConnection() As Boolean
         Try
-            ' "X" is Commands.UnsubscribeAll.
-            BizTerminalCon.Send("X")
+            BizTerminalCon.Send(Commands.UnsubscribeAll)
         Catch ex As Exception
             Log_Control.Write2Log("Tlc StopConnection ERR : " & ex.Message & " Place :" & ex.StackTrace, True, True)
         End Try
@@ -535,8 +534,7 @@ Friend Class Tlc_terminal
 
     Public Sub DisconnectData(ByVal topicId As Integer)
         ' Unsubscribe format is "U|" plus the topic ID, e.g. topic 12 gives "U|12".
-        Dim str1 As String = "U|" + topicId.ToString
-        BizTerminalCon.Send(str1)
+        BizTerminalCon.Send(Commands.Unsubscribe + "|" + topicId.ToString)
     End Sub
 
     Public Function Msg2Clint(ByVal msg As String, ByVal title As String) As Object
