@@ -316,7 +316,7 @@ Friend Class DDE_Control
             ' DdeGetLastError also resets the instance's stored error, so a second call right
             ' after returns DMLERR_NO_ERROR. Codes not listed below keep the "return=" text with
             ' the raw number.
-            lError = CLng(DdeGetLastError(g_lInstID))
+            lError = DdeGetLastError(g_lInstID)
             LastMsg = "TranslateError() return=" & CStr(lError) & vbNewLine
 
             Select Case lError
@@ -522,10 +522,10 @@ Friend Class DDE_Control
         SyncLock LockObj
             Try
                 hItem = DdeCreateStringHandle(g_lInstID, item, CP_WINANSI)
-                hTrans = DdeClientTransaction(IntPtr.Zero, 0, CType(g_hDDEConv, IntPtr), hItem, format, XTYP_REQUEST, TimeOutGetData, lRes)
+                hTrans = DdeClientTransaction(IntPtr.Zero, 0, g_hDDEConv, hItem, format, XTYP_REQUEST, TimeOutGetData, lRes)
                 ' Freed before the result is checked, so both the failure and the success path
                 ' release it.
-                DdeFreeStringHandle(g_lInstID, CType(hItem, IntPtr))
+                DdeFreeStringHandle(g_lInstID, hItem)
 
                 ' A failed or timed-out request yields an empty array, which DDE_Request turns
                 ' into "".
@@ -543,7 +543,7 @@ Friend Class DDE_Control
                 DdeGetData(hTrans, bReturn, bReturn.Length, 0)
                 ' The data handle returned by a synchronous request belongs to the client and must
                 ' be freed here.
-                DdeFreeDataHandle(CType(hTrans, IntPtr))
+                DdeFreeDataHandle(hTrans)
 
                 Return bReturn
             Catch ex As Exception
@@ -628,7 +628,7 @@ Friend Class DDE_Control
             End If
 
             If hItem <> Nothing Then
-                DdeFreeStringHandle(g_lInstID, CType(hItem, IntPtr))
+                DdeFreeStringHandle(g_lInstID, hItem)
             End If
 
             Return CInt(hReturn) <> 0
@@ -676,7 +676,7 @@ Friend Class DDE_Control
             End If
 
             If hItem <> Nothing Then
-                DdeFreeStringHandle(g_lInstID, CType(hItem, IntPtr))
+                DdeFreeStringHandle(g_lInstID, hItem)
             End If
 
             Return CInt(hReturn) <> 0
@@ -776,7 +776,7 @@ Friend Class DDE_Control
                         SyncLock LockObj
 
 
-                            Dim bTopicBuffer As String
+                            Dim bValueBuffer As String
                             Dim bItemBuffer As String
 
                             Try
@@ -793,17 +793,17 @@ Friend Class DDE_Control
                                 ReDim pdata(DdeGetData(hData, Nothing, 0, 0) - 1)
                                 DdeGetData(hData, pdata, pdata.Length, 0)
                                 ' Values are decoded with code page 1255, as in DDE_Request.
-                                bTopicBuffer = System.Text.Encoding.GetEncoding(1255).GetString(pdata)
+                                bValueBuffer = System.Text.Encoding.GetEncoding(1255).GetString(pdata)
                                 pdata = Nothing
                                 ' Drops an update only when both item and value match the last
                                 ' raised one. Example: A=1, A=1, B=2, A=1 raises A=1, B=2, A=1,
                                 ' and only the second A=1 is skipped.
-                                If LastDDECallItem <> bItemBuffer & bTopicBuffer Then
+                                If LastDDECallItem <> bItemBuffer & bValueBuffer Then
 
-                                    LastDDECallItem = bItemBuffer & bTopicBuffer
+                                    LastDDECallItem = bItemBuffer & bValueBuffer
                                     ' Handlers run while LockObj is still held, so a DDE_Request
                                     ' on another thread waits until the handler returns.
-                                    RaiseEvent Advise(bItemBuffer, bTopicBuffer)
+                                    RaiseEvent Advise(bItemBuffer, bValueBuffer)
                                 End If
                             Catch ex As Exception
                                 Log_Control.Write2Log("DDECallback XTYP_ADVDATA Err : " & ex.Message & " | Place : " & ex.StackTrace, True, True)
