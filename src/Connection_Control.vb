@@ -382,7 +382,7 @@ Public Class Connection_Control
         Value = Value.Replace(Environment.NewLine, "")
 
         If Value.Length > 0 AndAlso Value.Contains("ERROR") = False Then
-            DataLine = "1" & "," & strKey & "," & Value
+            DataLine = ConnectDataType.Bond & "," & strKey & "," & Value
             iGetgoodData += 1
             iGoodDataChecked += 1
             ' The bad-read streak resets only after more than 10 good reads in a row, because any
